@@ -3,7 +3,7 @@ Imports System.IO.Ports
 ''' <summary>
 ''' The serial port that Sony777ES drives the player through, built on SerialPort. One SerialPort
 ''' serves every Open and Close of this object, so a port left open is the one the next command
-''' uses: opening it again throws, and Initialize_Player discards that.
+''' uses: opening it again leaves it as it is.
 ''' </summary>
 Public Class Rs232
 
@@ -25,9 +25,10 @@ Public Class Rs232
 
     ''' <summary>
     ''' Opens port N under the name "COM" and N. On Linux that name is a path relative to the
-    ''' working folder. Throws when the port can't be opened or is open already.
+    ''' working folder. Does nothing when it is open already, and throws when it can't be opened.
     ''' </summary>
     Public Sub Open(ByVal intPort As Integer, ByVal intBaudRate As Integer, ByVal intDataBits As Integer, ByVal enmParity As DataParity, ByVal enmStopBit As DataStopBit, ByVal intBufferSize As Integer)
+        If m_SerialPort.IsOpen Then Exit Sub
         m_SerialPort.PortName = "COM" & intPort
         m_SerialPort.BaudRate = intBaudRate
         m_SerialPort.DataBits = intDataBits

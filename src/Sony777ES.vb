@@ -104,13 +104,12 @@ Public Class Sony777ES
 
             'Execute the command
             m_CommPort.Write(byt_Command)
-            ' Only a reply whose first byte is FD counts as success. Any other first byte
-            ' counts as a failed attempt. A zero-length reply array throws
-            ' IndexOutOfRangeException at the check below rather than being retried.
+            ' Only a reply whose first byte is FD counts as success. Any other first byte,
+            ' or no reply at all, counts as a failed attempt.
             Dim Response() As Byte = m_CommPort.ReadBytes(0)
             'If the player responded appropriately
             'return command send status as true
-            If Response(0) = &HFD Then
+            If Response.Length > 0 AndAlso Response(0) = &HFD Then
                 Return True
             End If
             Retry = Retry + 1
@@ -198,7 +197,7 @@ Public Class Sony777ES
 
             'If the player responded appropriately
             'return command send status as true
-            If Response(0) = &H2 Then
+            If Response.Length > 0 AndAlso Response(0) = &H2 Then
                 Return Response
             End If
             Retry = Retry + 1
@@ -222,11 +221,11 @@ Public Class Sony777ES
         '1. Open the appropriate COM port
 
         Try
-            ' The port runs at 9600 baud with 8 data bits, no parity and one stop bit. Any
-            ' exception from Open is discarded, so a port that cannot be opened is reported
-            ' only through the handshake result below.
+            ' The port runs at 9600 baud with 8 data bits, no parity and one stop bit. A port
+            ' that cannot be opened is reported like a failed handshake.
             m_CommPort.Open(intCommPort, 9600, 8, Rs232.DataParity.Parity_None, Rs232.DataStopBit.StopBit_1, 4096)
         Catch ex As Exception
+            Return False
         End Try
 
         '2. Start Communication / Identify player and Report Status
@@ -1207,6 +1206,8 @@ Public Class Sony777ES
         Call Set_Broadcast_Mode(intCommPort, intMode)
         If Initialize_Player(intCommPort) Then
             byt_Response = Send_For_Response_Command(byt_Get_Disc_Text)
+        End If
+        If byt_Response IsNot Nothing Then
 
             ' Copies reply bytes 12 through 59, which is 48 bytes. The reply must have at
             ' least 60 elements or the read throws IndexOutOfRangeException. The array grows
@@ -1222,8 +1223,8 @@ Public Class Sony777ES
             ' as is, because the result is not trimmed.
             strSongType = ascii.GetString(byt_Bytes)
         Else
-            ' A failed handshake is returned as this text instead of an exception. Callers can
-            ' tell it apart only by comparing strings.
+            ' A failed handshake, or no reply starting with 02, is returned as this text instead
+            ' of an exception. Callers can tell it apart only by comparing strings.
             strSongType = "Player failed to initialize!"
         End If
 
@@ -1257,6 +1258,8 @@ Public Class Sony777ES
         Call Set_Broadcast_Mode(intCommPort, intMode)
         If Initialize_Player(intCommPort) Then
             byt_Response = Send_For_Response_Command(byt_Get_Disc_Text)
+        End If
+        If byt_Response IsNot Nothing Then
             ' Reads reply bytes 5 and 6 as two ASCII digits. The reply must have at least 7
             ' elements. CInt throws InvalidCastException if those bytes are not numeric text.
             While intSpaces < 7
@@ -1267,7 +1270,8 @@ Public Class Sony777ES
             End While
             intDisc = CInt(ascii.GetString(byt_Bytes))
         Else
-            intDisc = CInt("Player failed to initialize!")
+            ' A failed handshake, or no reply starting with 02, is returned as -1
+            intDisc = -1
         End If
         ' The close and the broadcast-off step follow the read in the same way as in
         ' Get_Disc_Text_Command.

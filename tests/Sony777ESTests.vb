@@ -136,8 +136,21 @@ Public Class Sony777ESTests
         Try
             Assert.False(m_Sony.Play_Command(intPort))
             Assert.Equal("Player failed to initialize!", m_Sony.Get_Disc_Text_Command(intPort, 1))
+            Assert.Equal(-1, m_Sony.Get_Disc_Number_Command(intPort))
         Finally
             m_Player.Failing = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Requests_Fail_When_Player_Sends_No_Data_Frame()
+        m_Player.Mute = True
+        Try
+            Assert.Equal("Player failed to initialize!", m_Sony.Get_Disc_Text_Command(intPort, 1))
+            Assert.Equal(-1, m_Sony.Get_Disc_Number_Command(intPort))
+            Assert.False(m_Player.Broadcast)
+        Finally
+            m_Player.Mute = False
         End Try
     End Sub
 

@@ -19,6 +19,7 @@ Public Class Player
     Public LastKey As Integer = -1              'Code of the last single-key frame
     Public Frames As Integer = 0                'Count of valid frames taken
     Public Failing As Boolean = False           'Set only by a test's own call: answer 00, never FD
+    Public Mute As Boolean = False              'Set only by a test's own call: answer FD, never a data frame
 
     Dim m_Texts As New Dictionary(Of String, String)  'Disc texts by disc and type byte, e.g. "12 10"
     Dim m_Socat As Process                      'The socat that makes the pseudo-terminal pair
@@ -93,7 +94,7 @@ Public Class Player
 
     ''' <summary>
     ''' Sets the state that a valid frame asks for, prints one line for it and returns the reply:
-    ''' FD, or a data frame for a text or disc number request while broadcast is on.
+    ''' FD, or a data frame for a text or disc number request while broadcast is on and not muted.
     ''' </summary>
     Private Function Take_Frame(ByVal bytFrame As Byte()) As Byte()
         Dim bytReply() As Byte = {&HFD}
@@ -114,13 +115,12 @@ Public Class Player
                 strLine = "disc " & Disc & " track " & Track & " chapter " & Chapter
             Case &H90
                 'The type byte is frame index 10; the reply echoes the 10 data bytes, then the text
-                Dim strText As String = ""
-                m_Texts.TryGetValue(Disc & " " & bytFrame(10).ToString("X2"), strText)
+                Dim strText As String = m_Texts.GetValueOrDefault(Disc & " " & bytFrame(10).ToString("X2"), "")
                 strLine = "text " & bytFrame(10).ToString("X2")
-                If Broadcast Then bytReply = Data_Frame(bytFrame.Skip(2).Take(10).Concat(Encoding.ASCII.GetBytes(strText.PadRight(48).Substring(0, 48))))
+                If Broadcast And Not Mute Then bytReply = Data_Frame(bytFrame.Skip(2).Take(10).Concat(Encoding.ASCII.GetBytes(strText.PadRight(48).Substring(0, 48))))
             Case &H82
                 strLine = "disc number"
-                If Broadcast Then bytReply = Data_Frame(New Byte() {&HD0, &H82, &H0}.Concat(Encoding.ASCII.GetBytes((Disc Mod 100).ToString("00"))))
+                If Broadcast And Not Mute Then bytReply = Data_Frame(New Byte() {&HD0, &H82, &H0}.Concat(Encoding.ASCII.GetBytes((Disc Mod 100).ToString("00"))))
             Case Else
                 If bytFrame(1) <> 2 Then Return {&H0}
                 LastKey = bytFrame(3)
