@@ -79,7 +79,7 @@ Public Class Sony777ES
         'Each command that is sent following the initial start communication command can return
         'all the information that is needed from the player.
         Dim Retry As Integer = 0
-        Dim bytActualByte As Byte = 0
+        Dim bytChecksum As Byte = 0
         Dim intByteCount As Integer = 0
 
         'Loop through the number of bytes of data
@@ -87,16 +87,16 @@ Public Class Sony777ES
         For intByteCount = 0 To byt_Command(1)
             ' The loop runs N+1 times starting at index 1. The length byte is therefore part
             ' of the sum, but the leading 02 is not.
-            bytActualByte = bytActualByte + byt_Command(intByteCount + 1)
+            bytChecksum = bytChecksum + byt_Command(intByteCount + 1)
         Next
 
         'Subtract the check sum total from 0
         'This will be the checksum byte that the player uses to confirm the 
         'data was received properly
-        bytActualByte = 0 - bytActualByte
+        bytChecksum = 0 - bytChecksum
 
         'Update the appropriate checksum in the byt_Command byte array
-        byt_Command(byt_Command(1) + 2) = bytActualByte
+        byt_Command(byt_Command(1) + 2) = bytChecksum
 
         ' Up to ten attempts are made, and each one resends the whole array, checksum
         ' included. Any bytes after the checksum position are sent as well.
@@ -169,21 +169,21 @@ Public Class Sony777ES
         'to determine how many bytes will be sent as response
         Dim Retry As Integer = 0
 
-        Dim bytActualByte As Byte = 0
+        Dim bytChecksum As Byte = 0
         Dim intByteCount As Integer = 0
         'Loop through the number of bytes of data
         'Add the data together for the check sum total
         For intByteCount = 0 To byt_Command(1)
-            bytActualByte = bytActualByte + byt_Command(intByteCount + 1)
+            bytChecksum = bytChecksum + byt_Command(intByteCount + 1)
         Next
 
         'Subtract the check sum total from 0
         'This will be the checksum byte that the player uses to confirm the 
         'data was received properly
-        bytActualByte = 0 - bytActualByte
+        bytChecksum = 0 - bytChecksum
 
         'Update the appropriate checksum in the byt_Command byte array
-        byt_Command(byt_Command(1) + 2) = bytActualByte
+        byt_Command(byt_Command(1) + 2) = bytChecksum
 
         ' Here success means a reply whose first byte is 02, not FD. This lets the caller
         ' receive the data frame itself.
@@ -746,14 +746,12 @@ Public Class Sony777ES
 
     Public Function Fwd_Scan_Command(ByVal intCommPort As Integer) As Boolean
 
-        Dim byy_Fwd_Scan_Slow() As Byte
+        Dim byt_Fwd_Scan_Slow() As Byte
 
-        ' The local name differs from the field byt_Fwd_Scan_Slow, so the field is used
-        ' without Me.
-        byy_Fwd_Scan_Slow = New Byte() {&H2, &H2, &HD0, byt_Fwd_Scan_Slow, &H0}
+        byt_Fwd_Scan_Slow = New Byte() {&H2, &H2, &HD0, Me.byt_Fwd_Scan_Slow, &H0}
 
         If Initialize_Player(intCommPort) Then
-            If Send_Player_Command(byy_Fwd_Scan_Slow) Then
+            If Send_Player_Command(byt_Fwd_Scan_Slow) Then
                 Close_Player()
                 Return True
             Else
@@ -770,14 +768,12 @@ Public Class Sony777ES
 
     Public Function Rev_Scan_Command(ByVal intCommPort As Integer) As Boolean
 
-        Dim byy_Rev_Scan_Slow() As Byte
+        Dim byt_Rev_Scan_Slow() As Byte
 
-        ' The local name differs from the field byt_Rev_Scan_Slow, so the field is used
-        ' without Me.
-        byy_Rev_Scan_Slow = New Byte() {&H2, &H2, &HD0, byt_Rev_Scan_Slow, &H0}
+        byt_Rev_Scan_Slow = New Byte() {&H2, &H2, &HD0, Me.byt_Rev_Scan_Slow, &H0}
 
         If Initialize_Player(intCommPort) Then
-            If Send_Player_Command(byy_Rev_Scan_Slow) Then
+            If Send_Player_Command(byt_Rev_Scan_Slow) Then
                 Close_Player()
                 Return True
             Else
@@ -1179,10 +1175,10 @@ Public Class Sony777ES
         Dim byt_Bytes() As Byte
         Dim byt_Type As Byte
         Dim intArrayCounter As Integer
-        Dim intSpaces As Integer
+        Dim intResponseIndex As Integer
         Dim ascii As New System.Text.ASCIIEncoding()
         Dim intMode As Integer
-        Dim strSongType As String
+        Dim strDiscText As String
 
 
         ' Any intType other than 1, 2 or 3 leaves byt_Type at its default of 0, which gives
@@ -1198,7 +1194,7 @@ Public Class Sony777ES
         byt_Get_Disc_Text = New Byte() {&H2, &HA, &HD0, &H90, &H0, &H0, &H0, &H0, &H11, &H44, byt_Type, &H0, &H41}
 
         intArrayCounter = 0
-        intSpaces = 12
+        intResponseIndex = 12
 
         intMode = 1
         ' The broadcast switch runs a complete open and close cycle before the port is opened
@@ -1212,20 +1208,20 @@ Public Class Sony777ES
             ' Copies reply bytes 12 through 59, which is 48 bytes. The reply must have at
             ' least 60 elements or the read throws IndexOutOfRangeException. The array grows
             ' by one element per byte.
-            While intSpaces < 60
+            While intResponseIndex < 60
                 ReDim Preserve byt_Bytes(intArrayCounter)
-                byt_Bytes(intArrayCounter) = byt_Response(intSpaces)
+                byt_Bytes(intArrayCounter) = byt_Response(intResponseIndex)
                 intArrayCounter = intArrayCounter + 1
-                intSpaces = intSpaces + 1
+                intResponseIndex = intResponseIndex + 1
             End While
 
             ' ASCIIEncoding turns any byte above &H7F into '?'. Padding in the field is kept
             ' as is, because the result is not trimmed.
-            strSongType = ascii.GetString(byt_Bytes)
+            strDiscText = ascii.GetString(byt_Bytes)
         Else
             ' A failed handshake, or no reply starting with 02, is returned as this text instead
             ' of an exception. Callers can tell it apart only by comparing strings.
-            strSongType = "Player failed to initialize!"
+            strDiscText = "Player failed to initialize!"
         End If
 
         ' The close and the broadcast-off step run on both paths. This leaves the player out
@@ -1234,39 +1230,39 @@ Public Class Sony777ES
         intMode = 0
         Call Set_Broadcast_Mode(intCommPort, intMode)
 
-        Return strSongType
+        Return strDiscText
     End Function
 
 
     Public Function Get_Disc_Number_Command(ByVal intCommPort As Integer) As Integer
-        Dim byt_Get_Disc_Text() As Byte
+        Dim byt_Get_Disc_Number() As Byte
         Dim byt_Response() As Byte
         Dim byt_Bytes() As Byte
         Dim intArrayCounter As Integer
-        Dim intSpaces As Integer
+        Dim intResponseIndex As Integer
         Dim ascii As New System.Text.ASCIIEncoding()
         Dim intMode As Integer
         Dim intDisc As Integer
 
         ' N is 2, so the checksum is written to index 4, over the trailing &HAC.
-        byt_Get_Disc_Text = New Byte() {&H2, &H2, &HD0, &H82, &HAC}
+        byt_Get_Disc_Number = New Byte() {&H2, &H2, &HD0, &H82, &HAC}
 
         intArrayCounter = 0
-        intSpaces = 5
+        intResponseIndex = 5
 
         intMode = 1
         Call Set_Broadcast_Mode(intCommPort, intMode)
         If Initialize_Player(intCommPort) Then
-            byt_Response = Send_For_Response_Command(byt_Get_Disc_Text)
+            byt_Response = Send_For_Response_Command(byt_Get_Disc_Number)
         End If
         If byt_Response IsNot Nothing Then
             ' Reads reply bytes 5 and 6 as two ASCII digits. The reply must have at least 7
             ' elements. CInt throws InvalidCastException if those bytes are not numeric text.
-            While intSpaces < 7
+            While intResponseIndex < 7
                 ReDim Preserve byt_Bytes(intArrayCounter)
-                byt_Bytes(intArrayCounter) = byt_Response(intSpaces)
+                byt_Bytes(intArrayCounter) = byt_Response(intResponseIndex)
                 intArrayCounter = intArrayCounter + 1
-                intSpaces = intSpaces + 1
+                intResponseIndex = intResponseIndex + 1
             End While
             intDisc = CInt(ascii.GetString(byt_Bytes))
         Else
