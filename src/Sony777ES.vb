@@ -269,9 +269,8 @@ Public Class Sony777ES
             byt_Broadcast_Status = &H0
         End If
 
-        ' &H62 is the same code as byt_Broadcast_Mode_Set, so keep the two in step. N is 3 and
-        ' the checksum is written over the trailing &HCA.
-        byt_Broadcast = New Byte() {&H2, &H3, &HD0, &H62, byt_Broadcast_Status, &HCA}
+        ' N is 3 and the checksum is written over the trailing &HCA.
+        byt_Broadcast = New Byte() {&H2, &H3, &HD0, byt_Broadcast_Mode_Set, byt_Broadcast_Status, &HCA}
 
         If Initialize_Player(intCommPort) Then
             If Send_Player_Command(byt_Broadcast) Then
