@@ -312,20 +312,15 @@ Public Class Sony777ES
     ''' </summary>
     Public Function LoadDisc_Command(ByVal intCommPort As Integer, ByVal intDisc As Integer, ByVal intTrack As Integer, ByVal intChapter As Integer) As Boolean
         Dim byt_LoadDisc() As Byte
-        Dim byt_LoadPower() As Byte
-        Dim intMode As Integer = &H1
-        Dim bytMode As Byte
         Dim intBCDTrack As Integer
         Dim intBCDChapter As Integer
         Dim intBCDDisc As Integer
-        Dim bytUpperDisc As Byte
 
         ' All three values are converted before the range check. Only the disc number is
         ' range-checked; track and chapter are passed through as given.
         intBCDTrack = bcd(intTrack)
         intBCDChapter = bcd(intChapter)
         intBCDDisc = bcd(intDisc)
-        bytUpperDisc = intBCDDisc >> 8
 
         ' Disc numbers outside 0 to 400 are rejected before any port activity. In a Boolean
         ' function, Nothing returns False.
@@ -336,7 +331,6 @@ Public Class Sony777ES
         ' N is 9. The data bytes are D0, the direct-set code, then two bytes each for disc,
         ' track and chapter, then one zero byte. The checksum goes to index 11.
         byt_LoadDisc = New Byte() {&H2, &H9, &HD0, byt_Disc_Direct_Set, intBCDDisc >> 8, intBCDDisc, intBCDTrack >> 8, intBCDTrack, intBCDChapter >> 8, intBCDChapter, &H0, &H0}
-        byt_LoadPower = New Byte() {&H2, &H3, &HD0, byt_Power_Set, intMode, &H0}
 
         ' Power-on uses its own open and close cycle, and its result is ignored. The disc
         ' command below is sent even if power-on failed.
