@@ -207,7 +207,7 @@ Public Class Sony777ES
 
 #End Region
 
-#Region "3. Initialize Player"
+#Region "Initialize Player"
 
 #Region "Open Port / Start Communication"
 
@@ -1082,8 +1082,6 @@ Public Class Sony777ES
 
 #End Region
 
-#Region "3. Initialize Player"
-
 #Region "Change One/All Discs Mode"
 
     Public Function One_All_Discs_Command(ByVal intCommPort As Integer) As Boolean
@@ -1105,8 +1103,6 @@ Public Class Sony777ES
 
 
     End Function
-
-#End Region
 
 #End Region
 
