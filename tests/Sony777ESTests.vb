@@ -18,7 +18,7 @@ Public Class PlayerFixture
 End Class
 
 ''' <summary>
-''' One test a job of Sony777ES, then the rules they rest on. Each command crosses the serial
+''' One test per command of Sony777ES, then the rules they rest on. Each command crosses the serial
 ''' line to the stand-in, and the tests run one at a time.
 ''' </summary>
 Public Class Sony777ESTests
@@ -32,7 +32,7 @@ Public Class Sony777ESTests
         m_Player = objFixture.Player
     End Sub
 
-#Region "Jobs"
+#Region "Commands"
 
     <Fact>
     Public Sub Test_Initialize_Command_Sends_Start_Frame()
